@@ -2,11 +2,9 @@ using System;
 using System.Windows;
 using System.Runtime.CompilerServices;
 using System.Windows.Threading;
-using RCode;
 using System.Runtime;
 using System.Windows.Media.Effects;
 using System.Windows.Controls;
-using WPFCustomMessageBox;
 using DotNetWrappers;
 using System.Management;
 
@@ -19,7 +17,7 @@ namespace DE
     {
         public void InitializeComponent()
         {
-            this.StartupUri = new System.Uri("DualEyes.xaml", System.UriKind.Relative);
+            this.StartupUri = new System.Uri("Window1.xaml", System.UriKind.Relative);
         }
         
         /// <summary>

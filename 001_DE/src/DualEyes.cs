@@ -2,11 +2,9 @@ using System;
 using System.Windows;
 using System.Runtime.CompilerServices;
 using System.Windows.Threading;
-using RCode;
 using System.Runtime;
 using System.Windows.Media.Effects;
 using System.Windows.Controls;
-using WPFCustomMessageBox;
 using DotNetWrappers;
 using System.Management;
 

@@ -900,12 +900,6 @@ public partial class Window1 : Window
 
 }
 
-public enum visualState
-{
-    Normal,
-    Progress,
-};
-
 public class StringType2File : System.Windows.Data.IValueConverter
 {
     public Object Convert(Object value,
