@@ -1,7 +1,11 @@
 using System;
+using System.IO;
 using System.Linq;
+using System.Runtime.InteropServices;
+using System.Text;
 using System.Xml;
 using System.Xml.Linq;
+using DotNetWrappers;
 using Xunit;
 
 namespace DE.Tests
@@ -58,6 +62,62 @@ namespace DE.Tests
             Assert.Equal(150, (long)sequences[1].Attribute("out"));
             Assert.Equal("/tmp/clip<1>.mov_synctemp.wav", (string)sequences[1].Attribute("audio"));
             Assert.Equal("/tmp/clip<1>.mov", (string)sequences[1].Attribute("media"));
+        }
+
+        private static FcpHydraSequence Sequence(string uid, long track, string audio, long frames)
+        {
+            FcpHydraSequence sequence = new FcpHydraSequence();
+            sequence.UID = uid;
+            sequence.trackIndex = track;
+            sequence.end = frames;
+            sequence._out = frames;
+            sequence.eventRateTimebase = 30;
+            sequence.AudioFileName = audio;
+            sequence.MediaFileName = audio;
+            return sequence;
+        }
+
+        [Fact]
+        public void EngineReadsTheProjectTextAndPlacesTheClipInItsResults()
+        {
+            string folder = TestAudio.NewFolder();
+            Random random = new Random(7);
+            short[] master = new short[8000 * 20];
+            for (int burst = 0; burst < master.Length; burst += 400 + random.Next(2400))
+            {
+                int level = random.Next(500, 12000);
+                for (int i = burst; i < Math.Min(master.Length, burst + 400); i++)
+                {
+                    master[i] = (short)random.Next(-level, level);
+                }
+            }
+            string masterWav = Path.Combine(folder, "take1.wav");
+            TestAudio.WriteWav(masterWav, master, 8000);
+            string clipWav = Path.Combine(folder, "clip1.wav");
+            TestAudio.WriteWav(clipWav, master.Skip(8000 * 5).Take(8000 * 6).ToArray(), 8000);
+            HydraProject project = new HydraProject();
+            project._Environment = "FCP_SEQUENCE";
+            project.algorithm = "smel";
+            project.eventRateTimebase = 30;
+            project.tempDirectory = folder;
+            project.Add_Sequence(Sequence("m1", 10001, masterWav, 600));
+            project.Add_Sequence(Sequence("c1", 0, clipWav, 180));
+            byte[] results = new byte[20480];
+            byte[] error = new byte[1024];
+            int progressCalls = 0;
+            ProgressDelegate progress = (fraction, data) => { progressCalls += 1 + Marshal.ReadInt32(data); return 0; };
+
+            HydraNativeMethods.CancelHydra(0);
+            int code = HydraNativeMethods.Hydra2Main(Encoding.UTF8.GetBytes(project.ToString()), results, Encoding.UTF8.GetBytes(folder), progress, IntPtr.Zero, error);
+
+            Assert.Equal(0, code);
+            Assert.Equal(1, progressCalls);
+            HydraResults parsed = new HydraResults(Encoding.UTF8.GetString(results));
+            Assert.Equal(1, parsed.numEventGroups);
+            HydraEvent masterEvent = parsed.eventGroupResults[0].eventResults.Single(e => e.UUID == "m1");
+            HydraEvent clipEvent = parsed.eventGroupResults[0].eventResults.Single(e => e.UUID == "c1");
+            Assert.Equal(0L, masterEvent.start);
+            Assert.InRange(clipEvent.start, 149L, 151L);
         }
 
         [Fact]
