@@ -15,31 +15,12 @@ namespace DE.Tests
         [Fact]
         public void ProjectTextCarriesEverySequenceAsTheEngineReadsIt()
         {
-            HydraProject project = new HydraProject();
-            project._Environment = "FCP_SEQUENCE";
-            project.algorithm = "smel";
-            project.eventNTSC = false;
-            project.eventRateTimebase = 30;
-            project.tempDirectory = "/tmp/a & b";
-            FcpHydraSequence master = new FcpHydraSequence();
-            master.UID = "m1";
-            master.trackIndex = 10001;
-            master.start = 0;
-            master.end = 300;
-            master._out = 300;
-            master.eventRateTimebase = 30;
-            master.AudioFileName = "/tmp/take1.wav_synctemp.wav";
-            master.MediaFileName = "/tmp/take1.wav";
-            project.Add_Sequence(master);
-            FcpHydraSequence clip = new FcpHydraSequence();
-            clip.UID = "c1";
+            HydraProject project = NewProject("/tmp/a & b");
+            project.Add_Sequence(Sequence("m1", 10001, "/tmp/take1.wav_synctemp.wav", 300));
+            FcpHydraSequence clip = Sequence("c1", 0, "/tmp/clip<1>.mov_synctemp.wav", 150);
             clip.ordinal = 1;
             clip.start = 301;
             clip.end = 451;
-            clip._in = 0;
-            clip._out = 150;
-            clip.eventRateTimebase = 30;
-            clip.AudioFileName = "/tmp/clip<1>.mov_synctemp.wav";
             clip.MediaFileName = "/tmp/clip<1>.mov";
             project.Add_Sequence(clip);
 
@@ -62,6 +43,16 @@ namespace DE.Tests
             Assert.Equal(150, (long)sequences[1].Attribute("out"));
             Assert.Equal("/tmp/clip<1>.mov_synctemp.wav", (string)sequences[1].Attribute("audio"));
             Assert.Equal("/tmp/clip<1>.mov", (string)sequences[1].Attribute("media"));
+        }
+
+        private static HydraProject NewProject(string tempDirectory)
+        {
+            HydraProject project = new HydraProject();
+            project._Environment = "FCP_SEQUENCE";
+            project.algorithm = "smel";
+            project.eventRateTimebase = 30;
+            project.tempDirectory = tempDirectory;
+            return project;
         }
 
         private static FcpHydraSequence Sequence(string uid, long track, string audio, long frames)
@@ -95,11 +86,7 @@ namespace DE.Tests
             TestAudio.WriteWav(masterWav, master, 8000);
             string clipWav = Path.Combine(folder, "clip1.wav");
             TestAudio.WriteWav(clipWav, master.Skip(8000 * 5).Take(8000 * 6).ToArray(), 8000);
-            HydraProject project = new HydraProject();
-            project._Environment = "FCP_SEQUENCE";
-            project.algorithm = "smel";
-            project.eventRateTimebase = 30;
-            project.tempDirectory = folder;
+            HydraProject project = NewProject(folder);
             project.Add_Sequence(Sequence("m1", 10001, masterWav, 600));
             project.Add_Sequence(Sequence("c1", 0, clipWav, 180));
             byte[] results = new byte[20480];
