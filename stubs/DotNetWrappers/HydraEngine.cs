@@ -3,6 +3,7 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
+using System.Linq;
 using System.Runtime.InteropServices;
 using System.Security;
 using System.Text;
@@ -62,7 +63,7 @@ namespace DotNetWrappers
             HydraNativeMethods.Log("Hydra: " + masters.Count + " master(s), " + clips.Count + " clip(s), threshold " +
                                    threshold.ToString(CultureInfo.InvariantCulture));
 
-            foreach (Sequence seq in Concat(masters, clips))
+            foreach (Sequence seq in masters.Concat(clips))
             {
                 if (HydraNativeMethods.Cancelled) return 3;
                 seq.Envelope = ReadEnvelope(seq.Audio);
@@ -300,12 +301,6 @@ namespace DotNetWrappers
             if (count > 0) envelope.Add(sum / count);
             SFNativeMethods.close(file);
             return envelope.ToArray();
-        }
-
-        private static IEnumerable<Sequence> Concat(List<Sequence> first, List<Sequence> second)
-        {
-            foreach (Sequence s in first) yield return s;
-            foreach (Sequence s in second) yield return s;
         }
     }
 }
