@@ -481,6 +481,7 @@ public partial class Window1 : Window
             saveDialog.CheckPathExists = true;
             saveDialog.CreatePrompt = false;
             saveDialog.InitialDirectory = vidDir;
+            saveDialog.FileName = System.IO.Path.GetFileName(newFile);
             saveDialog.AddExtension = true;
             saveDialog.ValidateNames = true;
 
