@@ -34,11 +34,10 @@ namespace DotNetWrappers
                              media, wavOut, progress);
         }
 
-        /// <summary>inFile as a 48 kHz 16-bit PCM WAV, channels kept.</summary>
+        /// <summary>inFile as a 48 kHz 16-bit PCM WAV, channels kept: the same conversion as Extract.</summary>
         public static int resampleAudio(string inFile, string outFile, AudioProgressDelegate progress)
         {
-            return RunFfmpeg("-i " + Quote(inFile) + " -map 0:a:0 -acodec pcm_s16le -ar 48000 -f wav " + Quote(outFile),
-                             inFile, outFile, progress);
+            return Extract(inFile, outFile, progress);
         }
 
         /// <summary>Compressed audio decoded to a 16-bit WAV at its own rate.</summary>

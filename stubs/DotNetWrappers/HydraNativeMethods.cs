@@ -19,10 +19,7 @@ namespace DotNetWrappers
 
         private static int cancelRequested;
 
-        internal static int ChronoOrder;
-        internal static int LevelAudio;
         internal static int TryHard;
-        internal static int MultiProcessors;
 
         /// <summary>The licence check. This stand-in has no licence: it always writes why and returns -2.</summary>
         public static int DaysLeft(byte[] message)
@@ -79,14 +76,11 @@ namespace DotNetWrappers
             Interlocked.Exchange(ref cancelRequested, flag != 0 ? 1 : 0);
         }
 
-        /// <summary>Options for the next Hydra2Main. TryHard lowers the match threshold.</summary>
+        /// <summary>Options for the next Hydra2Main. This stand-in uses only tryHard, which lowers the match threshold.</summary>
         public static void SetHydraGlobals(int chronoOrder, int levelAudio, int unused1, int tryHard, int unused2,
                                            int multiProcessors, int unused3)
         {
-            ChronoOrder = chronoOrder;
-            LevelAudio = levelAudio;
             TryHard = tryHard;
-            MultiProcessors = multiProcessors;
         }
 
         /// <summary>
