@@ -67,7 +67,7 @@ namespace DE
         /// Size of the error text buffers handed to native calls.
         /// </summary>
         private const int bufferSize = 1024; // for hydra progress calls.
-        private const int targetSampeRate = 48000;
+        private const int targetSampleRate = 48000;
         private const int FrameRate = 30;
         private const string blankString = "";
         /// <summary>
@@ -1094,8 +1094,8 @@ namespace DE
                             newPair.uid = Guid.NewGuid().ToString();
                             // audioLength is in sample frames, so sampleRate must be the rate the
                             // temp file was written at. The resample above converts to
-                            // targetSampeRate.
-                            newPair.sampleRate = targetSampeRate;
+                            // targetSampleRate.
+                            newPair.sampleRate = targetSampleRate;
                             audioFileList.Add(newPair);
                             row["OutputName"] = Properties.Resources.AudioFileString;
 
@@ -1164,7 +1164,7 @@ namespace DE
                             newPair2.mediaFileName = finalTempOutput;
                             newPair2.audioLength = FindAudioLength(newPair2.audioFileName);
                             newPair2.uid = Guid.NewGuid().ToString();
-                            newPair2.sampleRate = targetSampeRate;
+                            newPair2.sampleRate = targetSampleRate;
 
                             row["OutputName"] = Properties.Resources.MP3AudioFileString;
                             audioFileList.Add(newPair2);
@@ -1219,7 +1219,7 @@ namespace DE
                             // The extracted track's rate is not read back. 48000 is recorded, and
                             // the frame lengths sent to Hydra are right only if extraction wrote
                             // that rate.
-                            newPair.sampleRate = targetSampeRate;
+                            newPair.sampleRate = targetSampleRate;
                             mediaFileList.Add(newPair);
 
                             reportFile.addExtractionEntry(newPair.mediaFileName, newPair.audioFileName, true, false, false, false, true);
@@ -1388,7 +1388,7 @@ namespace DE
                     replacementSource = Path.GetDirectoryName(audioSource) + Path.DirectorySeparatorChar + Path.GetFileNameWithoutExtension(audioSource) + "_temp.wav";
                     Logging.LogString("tempOutput :" + replacementSource + " Exists =" + File.Exists(replacementSource));
 
-                    replaceResult = AudioExtractWrapper.ConvertToWav(audioSource, replacementSource, targetSampeRate);
+                    replaceResult = AudioExtractWrapper.ConvertToWav(audioSource, replacementSource, targetSampleRate);
                     Logging.LogString(" ConvertToWav result = " + replaceResult);
 
                     if (replaceResult != 0)
@@ -1445,7 +1445,7 @@ namespace DE
 
                     replacementSource = Path.GetDirectoryName(audioSource) + Path.DirectorySeparatorChar + Path.GetFileNameWithoutExtension(audioSource) + ".wav";
                     Logging.LogString("\ntempOutput :" + replacementSource + " Exists =" + File.Exists(replacementSource));
-                    replaceResult = AudioExtractWrapper.ConvertToWav(audioSource, replacementSource, targetSampeRate);
+                    replaceResult = AudioExtractWrapper.ConvertToWav(audioSource, replacementSource, targetSampleRate);
                     Logging.LogString("\nConvertToWav result = " + replaceResult);
                     if (replaceResult != 0)
                     {
@@ -1578,14 +1578,14 @@ namespace DE
                     // find the media filename (this is used to name the output audio file, contained in the
                     // audio file list
                     DataRow dataRow = findAudioDataRow(myEvents.UUID, this.mediaFileList);
-                    filePair meddiaFilePair = findFilePair(myEvents.UUID, this.mediaFileList);
+                    filePair mediaFilePair = findFilePair(myEvents.UUID, this.mediaFileList);
                     // Only events whose id belongs to a camera clip find a row; events for
-                    // recordings get no slices. dataRow and meddiaFilePair come from the same list
+                    // recordings get no slices. dataRow and mediaFilePair come from the same list
                     // and id, so a found row means the pair was found too.
                     if (dataRow != null)
                     {
                         // start clean;
-                        Logging.LogString("File Found : " + meddiaFilePair.mediaFileName);
+                        Logging.LogString("File Found : " + mediaFilePair.mediaFileName);
                         dataRow["OutputName"] = "";
 
                         // Every camera clip is tested against every master recording. Each overlap
@@ -1619,7 +1619,7 @@ namespace DE
                             // Same frame-to-seconds conversion for the camera clip's own position,
                             // so it compares against the master spans in the same unit.
                             double segmentStart = ((double)myEvents.start / 30.0);
-                            double segmentEnd = segmentStart + meddiaFilePair.audioLengthSec;
+                            double segmentEnd = segmentStart + mediaFilePair.audioLengthSec;
 
                             // call the function to check for overlap;
                             if (masterAudioElementList[slicedClipCount].clipStartEnd(segmentStart, segmentEnd, ref startTime, ref endTime))

@@ -31,7 +31,7 @@ public partial class Window1 : Window
 	private FileTable projectFiles;
 	private BackgroundWorker workerThread;
 
-    private Thread releaseNoteThead;
+    private Thread releaseNoteThread;
     private string filterString = Properties.Resources.ProjectFilterString;
     private string productName = Properties.Resources.DualEyes;
     private string productExtension = Properties.Resources.ProjectExtension;
@@ -126,10 +126,10 @@ public partial class Window1 : Window
  		// The release-notes check runs on its own thread so the network download never holds up
  		// the main window. STA is needed because that thread creates and shows a window itself.
  		// IsBackground lets the process end even while that dialog is still open.
- 		releaseNoteThead = new Thread(new ThreadStart(DisplayReleaseForm));
-		releaseNoteThead.SetApartmentState(ApartmentState.STA);
-		releaseNoteThead.IsBackground = true;
-		releaseNoteThead.Start();
+ 		releaseNoteThread = new Thread(new ThreadStart(DisplayReleaseForm));
+		releaseNoteThread.SetApartmentState(ApartmentState.STA);
+		releaseNoteThread.IsBackground = true;
+		releaseNoteThread.Start();
 
         Logging.LogString("Thread started, creating DaysLeft Object");
 
@@ -211,9 +211,9 @@ public partial class Window1 : Window
 
             if(lookupVersion > currentVersion)
             {
-                XmlElement relaseNotesLink = (XmlElement)localAppCast.SelectSingleNode(".//releaseNotesLink");
+                XmlElement releaseNotesLink = (XmlElement)localAppCast.SelectSingleNode(".//releaseNotesLink");
 
-                string urlString= relaseNotesLink.InnerText;
+                string urlString= releaseNotesLink.InnerText;
 
                 XmlElement downloadLink = (XmlElement)localAppCast.SelectSingleNode(".//link");
  
@@ -862,9 +862,9 @@ public partial class Window1 : Window
             // An equal build counts as up to date, the same rule CheckForUpdates uses.
             if (lookupVersion > currentVersion)
             {
-                XmlElement relaseNotesLink = (XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
+                XmlElement releaseNotesLink = (XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
 
-                string urlString = relaseNotesLink.InnerText;
+                string urlString = releaseNotesLink.InnerText;
 
                 XmlElement downloadLink = (XmlElement)doc.SelectSingleNode(".//link");
 
