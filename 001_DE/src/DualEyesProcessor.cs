@@ -547,7 +547,7 @@ namespace DE
             foreach (HydraEventGroup group in rawHydraResults.eventGroupResults)
             {
                 // iterate thru the event groups - they are created out of the number of media files present in fcp sequence.
-                foreach (HydraEvent Events in group.eventResults)
+                foreach (HydraEvent hydraEvent in group.eventResults)
                 {
                     // there's an event here (hydra has been asked for overlap)
 
@@ -556,7 +556,7 @@ namespace DE
                         return;
                     }
 
-                    filePair pair = findAudioFilePair(Events.UUID);
+                    filePair pair = findAudioFilePair(hydraEvent.UUID);
                     if (pair != null)
                     {
                         String driftCorrectedFileName = generateDriftFileName(pair.mediaFileName);
@@ -566,16 +566,16 @@ namespace DE
                         double epsilon = 0.00001;
                         // Slopes within 0.00001 of zero count as no drift, and the files are left
                         // as they are.
-                        if (Math.Abs(Events.slope) < epsilon)
+                        if (Math.Abs(hydraEvent.slope) < epsilon)
                         {
                             driftResult = 1; // code for don't need drift correct.
                         }
                         else
                         {
-                            double parsedValue = Events.slope; // slope returned by hydra thru the parser.
+                            double parsedValue = hydraEvent.slope; // slope returned by hydra thru the parser.
 
                             driftResult = 0; // code for success.
-                            driftResult = AudioExtractWrapper.resampleKeepingChannels(pair.mediaFileName, driftCorrectedFileName, audioProgress, Events.slope);
+                            driftResult = AudioExtractWrapper.resampleKeepingChannels(pair.mediaFileName, driftCorrectedFileName, audioProgress, hydraEvent.slope);
                         }
 
                         // Result codes: 0 resampled, 1 no correction needed, 2 drift too large, 3
@@ -843,7 +843,7 @@ namespace DE
 
             for (int count = 0; count < audioFileList.Count; count++)
             {
-                filePair temp = audioFileList[count];
+                filePair pair = audioFileList[count];
                 FcpHydraSequence sequence = new FcpHydraSequence();
 
                 sequence.eventNTSC = false;
@@ -851,13 +851,13 @@ namespace DE
 
                 // Length in timeline frames at FrameRate: samples / sampleRate * 30, rounded.
                 // Example: 480000 samples at 48000 Hz is 10 s, which gives 300 frames.
-                long length = (long)(Math.Round((((double)temp.audioLength / (double)temp.sampleRate) * sequence.eventRateTimebase)));
+                long length = (long)(Math.Round((((double)pair.audioLength / (double)pair.sampleRate) * sequence.eventRateTimebase)));
                 sequence.start = tempStart;
                 sequence.end = tempStart + length;
                 sequence._in = 0;
                 sequence._out = length;
-                sequence.AudioFileName = temp.audioFileName;
-                sequence.MediaFileName = temp.mediaFileName;
+                sequence.AudioFileName = pair.audioFileName;
+                sequence.MediaFileName = pair.mediaFileName;
                 sequence.numMarkers = 0;
                 sequence.subclipIn = 0;
                 sequence.subclipOut = 0;
@@ -871,7 +871,7 @@ namespace DE
                 // Clips are laid end to end with one spare frame between them, so no two sequences
                 // on a track overlap. Example: lengths 300 and 150 give spans 0-300 and 301-451.
                 tempStart = sequence.end + 1;
-                sequence.UID = temp.uid;
+                sequence.UID = pair.uid;
                 thisProject.Add_Sequence(sequence);
 
             }
@@ -884,16 +884,16 @@ namespace DE
             mediaFileList.Sort(CompareFilePairMediaName);
             for (int count = 0; count < mediaFileList.Count; count++)
             {
-                filePair temp = mediaFileList[count];
+                filePair pair = mediaFileList[count];
 
                 FcpHydraSequence sequence = new FcpHydraSequence();
                 sequence.eventNTSC = false;
                 sequence.eventRateTimebase = FrameRate;
 
-                long length = (long)(Math.Round((((double)temp.audioLength / (double)temp.sampleRate) * sequence.eventRateTimebase)));
+                long length = (long)(Math.Round((((double)pair.audioLength / (double)pair.sampleRate) * sequence.eventRateTimebase)));
 
-                sequence.AudioFileName = temp.audioFileName;
-                sequence.MediaFileName = temp.mediaFileName;
+                sequence.AudioFileName = pair.audioFileName;
+                sequence.MediaFileName = pair.mediaFileName;
                 sequence.numMarkers = 0;
                 sequence.subclipIn = 0;
                 sequence.subclipOut = 0;
@@ -906,7 +906,7 @@ namespace DE
                 sequence._out = length;
                 tempStart = sequence.end + 1;
 
-                sequence.UID = temp.uid;
+                sequence.UID = pair.uid;
 
                 thisProject.Add_Sequence(sequence);
             }
@@ -1496,7 +1496,7 @@ namespace DE
             // Each event gets an equal share of the cutting pass. runningTotal is raised before
             // reporting, so the first event already reports one share. Example: 33 points over 6
             // events is 5.5 each.
-            double biggerSize = progressSize / (double)totalNumberOfEvents;
+            double progressPerEvent = progressSize / (double)totalNumberOfEvents;
             foreach (HydraEventGroup group in rawHydraResults.eventGroupResults) // slice up the video files
             {
 
@@ -1518,7 +1518,7 @@ namespace DE
                 List<MasterAudioElement> masterAudioElementList = new List<MasterAudioElement>();
 
                 // build the pertinant data into a memorylayout
-                foreach (HydraEvent myEvents in group.eventResults)
+                foreach (HydraEvent hydraEvent in group.eventResults)
                 {
                     // check for cancel;
                     if (workerThread.CancellationPending == true) // user cancel check
@@ -1531,17 +1531,17 @@ namespace DE
 
                     // find the matching filepair
                     
-                    filePair pair = findAudioFilePair(myEvents.UUID);
+                    filePair pair = findAudioFilePair(hydraEvent.UUID);
                     if (pair != null)
                     {
-                        Logging.LogString("Master audio File: " + pair.mediaFileName + " , " + myEvents.UUID);
+                        Logging.LogString("Master audio File: " + pair.mediaFileName + " , " + hydraEvent.UUID);
 
                         // store it to some local records;
                         MasterAudioElement element = new MasterAudioElement();
-                        element.uid = myEvents.UUID;
+                        element.uid = hydraEvent.UUID;
                         // Hydra event starts are in frames at FrameRate 30, so dividing by 30
                         // gives seconds. Example: start 900 is 30 s.
-                        element.start = ((double)myEvents.start / (double)30);
+                        element.start = ((double)hydraEvent.start / (double)30);
                         element.stop = element.start + pair.audioLengthSec;
                         element.mediaFileName = pair.mediaFileName;
                         element.audioFileName = pair.mediaFileName;
@@ -1550,13 +1550,13 @@ namespace DE
                     }
                 }
 
-                foreach (HydraEvent myEvents in group.eventResults)
+                foreach (HydraEvent hydraEvent in group.eventResults)
                 {
 
 
                     SliceTable sliceRecords = new SliceTable();
                     runningTotal++;
-                    this.progressBase = (runningTotal * biggerSize) + localProgressBase;
+                    this.progressBase = (runningTotal * progressPerEvent) + localProgressBase;
                     workerThread.ReportProgress((int)(progressBase));
 
                     // check for cancel;
@@ -1577,8 +1577,8 @@ namespace DE
 
                     // find the media filename (this is used to name the output audio file, contained in the
                     // audio file list
-                    DataRow dataRow = findAudioDataRow(myEvents.UUID, this.mediaFileList);
-                    filePair mediaFilePair = findFilePair(myEvents.UUID, this.mediaFileList);
+                    DataRow dataRow = findAudioDataRow(hydraEvent.UUID, this.mediaFileList);
+                    filePair mediaFilePair = findFilePair(hydraEvent.UUID, this.mediaFileList);
                     // Only events whose id belongs to a camera clip find a row; events for
                     // recordings get no slices. dataRow and mediaFilePair come from the same list
                     // and id, so a found row means the pair was found too.
@@ -1591,7 +1591,7 @@ namespace DE
                         // Every camera clip is tested against every master recording. Each overlap
                         // becomes one slice record, keyed by the master's index in
                         // masterAudioElementList.
-                        for (int slicedClipCount = 0; slicedClipCount < masterAudioElementList.Count; slicedClipCount++)
+                        for (int masterIndex = 0; masterIndex < masterAudioElementList.Count; masterIndex++)
                         {
                             Logging.LogString("Cutting/Replacing audio :" + (string)dataRow["FileName"]);
                             // check for cancel;
@@ -1607,7 +1607,7 @@ namespace DE
 
                             // The extension comes from the master recording, so slices keep the
                             // recorded audio's format, not the camera file's.
-                            String extension = Path.GetExtension(masterAudioElementList[slicedClipCount].mediaFileName);
+                            String extension = Path.GetExtension(masterAudioElementList[masterIndex].mediaFileName);
                             // create the sliced filenames.
                             string slicedVideo_AudioOnlyFilename;
                             string slicedVideoFilename;
@@ -1618,20 +1618,20 @@ namespace DE
 
                             // Same frame-to-seconds conversion for the camera clip's own position,
                             // so it compares against the master spans in the same unit.
-                            double segmentStart = ((double)myEvents.start / 30.0);
+                            double segmentStart = ((double)hydraEvent.start / 30.0);
                             double segmentEnd = segmentStart + mediaFilePair.audioLengthSec;
 
                             // call the function to check for overlap;
-                            if (masterAudioElementList[slicedClipCount].clipStartEnd(segmentStart, segmentEnd, ref startTime, ref endTime))
+                            if (masterAudioElementList[masterIndex].clipStartEnd(segmentStart, segmentEnd, ref startTime, ref endTime))
                             {
-                                slicedVideo_AudioOnlyFilename = MakeAudioFilename(dataRow["FileName"].ToString(), masterAudioElementList[slicedClipCount].mediaFileName, extension, false);
-                                slicedVideoFilename = MakeAudioFilename(dataRow["FileName"].ToString(), masterAudioElementList[slicedClipCount].mediaFileName, extension, true);
+                                slicedVideo_AudioOnlyFilename = MakeAudioFilename(dataRow["FileName"].ToString(), masterAudioElementList[masterIndex].mediaFileName, extension, false);
+                                slicedVideoFilename = MakeAudioFilename(dataRow["FileName"].ToString(), masterAudioElementList[masterIndex].mediaFileName, extension, true);
 
                                 // Yes there is overlap.
 
-                                sliceRecords.AddDataRow(slicedClipCount,
+                                sliceRecords.AddDataRow(masterIndex,
                                         dataRow["FileName"].ToString(),
-                                        masterAudioElementList[slicedClipCount].mediaFileName,
+                                        masterAudioElementList[masterIndex].mediaFileName,
                                         segmentStart,
                                         segmentEnd,
                                         slicedVideo_AudioOnlyFilename,
@@ -1640,7 +1640,7 @@ namespace DE
                             else
                             {
                                 //no overlap - so ignore
-                                Logging.LogString(masterAudioElementList[slicedClipCount].audioFileName + " Master audio and clip do not overlap");
+                                Logging.LogString(masterAudioElementList[masterIndex].audioFileName + " Master audio and clip do not overlap");
                             }
                         }
                     }

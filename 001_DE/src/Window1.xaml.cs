@@ -758,9 +758,9 @@ public partial class Window1 : Window
         // The last column fills the space left over, minus a 10-pixel margin, and is never
         // narrower than 40. For example, a width of 700 with columns of 40, 40 and 200 gives 700 -
         // 280 - 10 = 410.
-        double widthOfWidthView = fileList.ActualWidth;
+        double widthOfListView = fileList.ActualWidth;
 
-        if (Double.IsNaN(widthOfWidthView)) // can't figure width
+        if (Double.IsNaN(widthOfListView)) // can't figure width
             return;
 
         double widthOfColumnsSoFar = 0;
@@ -775,8 +775,8 @@ public partial class Window1 : Window
             widthOfColumnsSoFar += gv.Columns[i].Width;
 
 
-        if ((widthOfWidthView - widthOfColumnsSoFar - 10) > minimumColumnWidth)
-            gv.Columns[numColumns - 1].Width = widthOfWidthView - widthOfColumnsSoFar - 10;
+        if ((widthOfListView - widthOfColumnsSoFar - 10) > minimumColumnWidth)
+            gv.Columns[numColumns - 1].Width = widthOfListView - widthOfColumnsSoFar - 10;
         else gv.Columns[numColumns - 1].Width = minimumColumnWidth;
     }
 
