@@ -288,7 +288,7 @@ namespace DE
             {
                 if (sampleRate > 0)
                 {
-                    return (double)audioLength / (double)sampleRate;
+                    return (double)audioLength / sampleRate;
                 }
                 else
                 {

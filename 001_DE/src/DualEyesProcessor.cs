@@ -525,7 +525,6 @@ namespace DE
 
         public int hydraProgressCallBack(float p, IntPtr q)
         {
-            int Qval = Marshal.ReadInt32(q);
             // p is scaled directly by progressSize, so it is taken as a fraction of the step.
             // Example: base 33, size 33 and p 0.5 report 33 + 16 = 49.
             int percent = (int)(progressBase) + (int)(progressSize * p);
@@ -572,9 +571,6 @@ namespace DE
                         }
                         else
                         {
-                            double parsedValue = hydraEvent.slope; // slope returned by hydra thru the parser.
-
-                            driftResult = 0; // code for success.
                             driftResult = AudioExtractWrapper.resampleKeepingChannels(pair.mediaFileName, driftCorrectedFileName, audioProgress, hydraEvent.slope);
                         }
 
@@ -645,7 +641,7 @@ namespace DE
                             if (tempRow != null)
                             {
                                 tempRow["OutputName"] = "Audio Error:" + message.Trim('\0');
-                                tempRow["Warning"] = "W"; ;
+                                tempRow["Warning"] = "W";
                             }
 
                         }
@@ -828,8 +824,7 @@ namespace DE
             thisProject.eventNTSC = false;//drop frame,
             thisProject.eventRateTimebase = FrameRate;
 
-            string tempDirstring = Path.GetTempPath();
-            thisProject.tempDirectory = tempDirstring;
+            thisProject.tempDirectory = Path.GetTempPath();
 
             // setup the sequences;
 
@@ -851,7 +846,7 @@ namespace DE
 
                 // Length in timeline frames at FrameRate: samples / sampleRate * 30, rounded.
                 // Example: 480000 samples at 48000 Hz is 10 s, which gives 300 frames.
-                long length = (long)(Math.Round((((double)pair.audioLength / (double)pair.sampleRate) * sequence.eventRateTimebase)));
+                long length = (long)(Math.Round((((double)pair.audioLength / pair.sampleRate) * sequence.eventRateTimebase)));
                 sequence.start = tempStart;
                 sequence.end = tempStart + length;
                 sequence._in = 0;
@@ -863,7 +858,7 @@ namespace DE
                 sequence.subclipOut = 0;
                 // Recorded audio sits on track 10001 and camera clips on track 0. Both tracks
                 // start at 0, and ordinals restart for each track.
-                sequence.trackIndex = (long)10001;
+                sequence.trackIndex = 10001;
                 sequence.ordinal = tempOrdinal;
                 tempOrdinal++;
 
@@ -890,7 +885,7 @@ namespace DE
                 sequence.eventNTSC = false;
                 sequence.eventRateTimebase = FrameRate;
 
-                long length = (long)(Math.Round((((double)pair.audioLength / (double)pair.sampleRate) * sequence.eventRateTimebase)));
+                long length = (long)(Math.Round((((double)pair.audioLength / pair.sampleRate) * sequence.eventRateTimebase)));
 
                 sequence.AudioFileName = pair.audioFileName;
                 sequence.MediaFileName = pair.mediaFileName;
@@ -1003,7 +998,7 @@ namespace DE
             // processing. Example: 33 points over 4 rows gives 8.25 per row. The zero-row case
             // returns above, so this never divides by zero. The next setProgressParameters call
             // resets progressSize.
-            this.progressSize = progressSize / (double)numberOfProjectRows;
+            this.progressSize = progressSize / numberOfProjectRows;
             foreach (DataRow row in this.projectFiles.Rows)
             {
                 row["Warning"] = "";
@@ -1496,7 +1491,7 @@ namespace DE
             // Each event gets an equal share of the cutting pass. runningTotal is raised before
             // reporting, so the first event already reports one share. Example: 33 points over 6
             // events is 5.5 each.
-            double progressPerEvent = progressSize / (double)totalNumberOfEvents;
+            double progressPerEvent = progressSize / totalNumberOfEvents;
             foreach (HydraEventGroup group in rawHydraResults.eventGroupResults) // slice up the video files
             {
 
@@ -1539,9 +1534,9 @@ namespace DE
                         // store it to some local records;
                         MasterAudioElement element = new MasterAudioElement();
                         element.uid = hydraEvent.UUID;
-                        // Hydra event starts are in frames at FrameRate 30, so dividing by 30
+                        // Hydra event starts are in frames at FrameRate (30), so dividing by FrameRate
                         // gives seconds. Example: start 900 is 30 s.
-                        element.start = ((double)hydraEvent.start / (double)30);
+                        element.start = ((double)hydraEvent.start / FrameRate);
                         element.stop = element.start + pair.audioLengthSec;
                         element.mediaFileName = pair.mediaFileName;
                         element.audioFileName = pair.mediaFileName;
@@ -1618,7 +1613,7 @@ namespace DE
 
                             // Same frame-to-seconds conversion for the camera clip's own position,
                             // so it compares against the master spans in the same unit.
-                            double segmentStart = ((double)hydraEvent.start / 30.0);
+                            double segmentStart = ((double)hydraEvent.start / FrameRate);
                             double segmentEnd = segmentStart + mediaFilePair.audioLengthSec;
 
                             // call the function to check for overlap;

@@ -158,7 +158,7 @@ public partial class Window1 : Window
         if (updatesFound)
         {
             XmlElement releaseNotesLink = (XmlElement)appcast.SelectSingleNode(".//releaseNotesLink");
-            string releaseNotesURL = (string)releaseNotesLink.InnerText;
+            string releaseNotesURL = releaseNotesLink.InnerText;
             // This dialog runs on the background thread's own message loop, not on the main
             // window's dispatcher. It only appears when CheckForUpdates reported a newer build,
             // which also means appcast was filled through the ref parameter.
@@ -200,7 +200,7 @@ public partial class Window1 : Window
 
 
             XmlElement enclosure = (XmlElement)localAppCast.SelectSingleNode(".//enclosure");
-            string version = (string)enclosure.GetAttribute("appcast:version");
+            string version = enclosure.GetAttribute("appcast:version");
             Logging.LogString("AppCast version: " + enclosure.GetAttribute("appcast:version") + "\n");
 
             // Versions are compared as whole integers, not as dotted strings. For example, appcast
