@@ -240,8 +240,6 @@ public partial class Window1 : Window
         }
     }
 
-    public delegate void messageSender(string message);
-
     //
     // The GUI callbacks go through this routine.  Lets check it out!
     private void sendMessage(object sender, string message)
@@ -896,8 +894,6 @@ public partial class Window1 : Window
     #endregion
 
     #endregion
-
-    public delegate void stateChangeRequest(visualState state);
 
 }
 
